@@ -94,9 +94,10 @@ Friend Class SevenZipCompressionSource : Implements IDisposable
             Next
             Log.Trace(String.Format("Adding all stream based source data: {0}", sb))
         End If
-        ' A key already taken by a folder file keeps the file; that text entry is not added.
+        ' A text entry takes the place of a folder file with the same key, whose stream is closed.
         For Each streamEntry As KeyValuePair(Of String, Stream) In textStreamDictionary
-            If Not result.ContainsKey(streamEntry.Key) Then result.Add(streamEntry.Key, streamEntry.Value)
+            If result.ContainsKey(streamEntry.Key) Then result(streamEntry.Key).Dispose()
+            result(streamEntry.Key) = streamEntry.Value
         Next
 
         Log.Trace("Returning results.")

@@ -1,0 +1,5 @@
+''' <summary>
+''' Thrown by SevenZipCompressionSource when an ItemException handler decides Abort.
+''' </summary>
+Friend Class AbortException : Inherits Exception
+End Class
