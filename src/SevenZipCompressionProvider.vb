@@ -19,8 +19,11 @@ Friend Class SevenZipCompressionProvider : Inherits CompressionProvider
         ' there load SevenZipSharp through it, and that loaded assembly then serves later
         ' calls.
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf AssemblyResolveHandler
-        InitializeSevenZipNativeLibrary()
-        RemoveHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf AssemblyResolveHandler
+        Try
+            InitializeSevenZipNativeLibrary()
+        Finally
+            RemoveHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf AssemblyResolveHandler
+        End Try
     End Sub
 
     Public Overrides ReadOnly Property ArchiveExtension As String
@@ -89,7 +92,7 @@ Friend Class SevenZipCompressionProvider : Inherits CompressionProvider
                     Log.Trace("Compressing data from StreamDictionary into ArchiveStream")
                     compressor.CompressStreamDictionary(streamDictionary, archiveStream)
                     If Log.IsTraceEnabled Then
-                        Log.Trace("Compression completed. DetailLog of compressed items:\r\n{0}", logBuilder)
+                        Log.Trace("Compression completed. DetailLog of compressed items:" & vbCrLf & "{0}", logBuilder)
                     End If
 
                 Catch ex As AbortException

@@ -59,7 +59,7 @@ Friend Class SevenZipCompressionSource : Implements IDisposable
         End If
 
         ' A failed open raises ItemException with Abort preset; Ignore leaves that file out,
-        ' Abort throws AbortException and ends the build.
+        ' Abort closes the streams opened so far and throws AbortException.
         For Each fileEntry As KeyValuePair(Of String, String) In filesToByPathDictionary
             Try
                 Log.Trace("Adding file source: {0}", fileEntry.Key)
@@ -80,6 +80,9 @@ Friend Class SevenZipCompressionSource : Implements IDisposable
 
                 'Abort or continue?
                 If ea.Action = ItemExceptionAction.Abort Then
+                    For Each openedStream As Stream In result.Values.Concat(textStreamDictionary.Values)
+                        openedStream.Dispose()
+                    Next
                     Throw New AbortException
                 End If
             End Try
