@@ -41,17 +41,17 @@ Friend Class SevenZipCompressionSource : Implements IDisposable
 
     Private Function BuildStreamDictionary() As Dictionary(Of String, Stream)
         Log.Trace("GetFilesToCompress()")
-        Dim filesToByPathDictionary As Dictionary(Of String, String) = GetFilesToCompress()
+        Dim filesByArchivePathDictionary As Dictionary(Of String, String) = GetFilesToCompress()
         Log.Trace("GetStreamsToCompress()")
         Dim textStreamDictionary As Dictionary(Of String, Stream) = GetStreamsToCompress()
 
-        Log.Trace("Creating result dictionary for {0} elements", filesToByPathDictionary.Count + textStreamDictionary.Count)
-        Dim result As New Dictionary(Of String, Stream)(filesToByPathDictionary.Count + textStreamDictionary.Count)
+        Log.Trace("Creating result dictionary for {0} elements", filesByArchivePathDictionary.Count + textStreamDictionary.Count)
+        Dim result As New Dictionary(Of String, Stream)(filesByArchivePathDictionary.Count + textStreamDictionary.Count)
 
         'Add file based streams
         If Log.IsTraceEnabled Then
             Dim sb As New Text.StringBuilder
-            For Each fileEntry As KeyValuePair(Of String, String) In filesToByPathDictionary
+            For Each fileEntry As KeyValuePair(Of String, String) In filesByArchivePathDictionary
                 sb.AppendLine()
                 sb.Append(fileEntry.Key)
             Next
@@ -60,7 +60,7 @@ Friend Class SevenZipCompressionSource : Implements IDisposable
 
         ' A failed open raises ItemException with Abort preset; Ignore leaves that file out,
         ' Abort closes the streams opened so far and throws AbortException.
-        For Each fileEntry As KeyValuePair(Of String, String) In filesToByPathDictionary
+        For Each fileEntry As KeyValuePair(Of String, String) In filesByArchivePathDictionary
             Try
                 Log.Trace("Adding file source: {0}", fileEntry.Key)
                 ' FileShare.ReadWrite lets files still being written by others be opened.
