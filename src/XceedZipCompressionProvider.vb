@@ -26,14 +26,14 @@ Friend Class XceedZipCompressionProvider : Inherits CompressionProvider
             .DefaultCompressionLevel = GetXceedCompressionLevel(compressionLevel)
         }
 
-        Dim AddBuildEvents As New Xceed.FileSystem.FileSystemEvents
-        AddHandler AddBuildEvents.ItemException, AddressOf XceedFilesystemItemExceptionHandler
+        Dim copyEvents As New Xceed.FileSystem.FileSystemEvents
+        AddHandler copyEvents.ItemException, AddressOf XceedFilesystemItemExceptionHandler
         ' AutoBatchUpdate collects all changes so the archive is written once when the block
         ' ends.
         Using New AutoBatchUpdate(archiveFolder)
             ' Item failures during the copy reach XceedFilesystemItemExceptionHandler, which
             ' applies the caller's decision.
-            sourceFolder.CopyFilesTo(AddBuildEvents, Nothing, archiveFolder, includeSubdirectories,
+            sourceFolder.CopyFilesTo(copyEvents, Nothing, archiveFolder, includeSubdirectories,
                                      True, BuildXceedFilters(includeFilemasks, excludeFilemasks))
 
             'Write memory based context files
